@@ -411,18 +411,19 @@ Public Class cTImpresion
 
                 bInicioImpresora = True
 
-                ' String.Contains matches substrings, so each of these letters matches, and an
-                ' empty sOperacion matches too. The halved value is written back into nCopias, and
-                ' Copias reads it afterwards. 2 becomes 1; 3 becomes 2, because 1.5 rounds to even
-                ' on the Short conversion; 5 becomes 2; and 1 becomes 0, then is raised to 1.
-                If "E|D|A|T|U".Contains(sOperacion) Then
-                    nCopias = nCopias / 2
-                    If nCopias < 1 Then nCopias = 1
+                ' Each code is matched whole, so an empty sOperacion matches none. The halved count
+                ' is kept in nCopiasImpresas, so nCopias keeps the value set for later calls. 2
+                ' becomes 1; 3 becomes 2, because 1.5 rounds to even on the Short conversion; 5
+                ' becomes 2; and 1 becomes 0, then is raised to 1.
+                Dim nCopiasImpresas As Short = nCopias
+                If Split("E|D|A|T|U", "|").Contains(sOperacion) Then
+                    nCopiasImpresas = nCopias / 2
+                    If nCopiasImpresas < 1 Then nCopiasImpresas = 1
                 End If
 
                 ' Copies are counted from 1. In the C, F and G vouchers odd copies are merchant
                 ' copies and even ones are customer copies, so Copias = 2 prints one of each.
-                For nCopia As Short = 1 To nCopias
+                For nCopia As Short = 1 To nCopiasImpresas
 
                     If sOperacion = "T" Or sOperacion = "U" Then
                         .SaltoLineas(1)
@@ -458,6 +459,7 @@ Public Class cTImpresion
                         Else
                             .Imprimir(Fto.AjustoTexto("Comercio: " & sCodComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 23), False)
                             .Imprimir(Fto.AjustoTexto("Term.: " & sIDTerminal, Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 17), True)
+                            .Imprimir(Fto.AjustoTexto("Cierre: " & Format(dFechaCierre, "dd/MM/yyyy"), Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 25), False)
                             .Imprimir(Fto.AjustoTexto("Lote: " & sLote, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 15), True)
                         End If
 
@@ -604,7 +606,7 @@ Public Class cTImpresion
                         .Imprimir(Fto.AjustoTexto(Format(dFecha, "dd/MM/yyyy") & "  " & sHora, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercio), True)
                         .SaltoLineas(1)
 
-                        If "C|F|G".Contains(sOperacion) Then
+                        If Split("C|F|G", "|").Contains(sOperacion) Then
 
                             If nModImpresora = 4 Then
                                 .Imprimir(Fto.AjustoTexto("Comercio: " & sCodComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 23), False)
@@ -630,14 +632,14 @@ Public Class cTImpresion
                             .Imprimir(Fto.AjustoTexto("Documento...: " & sNroDocumento, Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 19), True)
 
                             If Fto.CNullStr(sTextoAdicional).Trim <> "" Then
-                                If sTextoAdicional.Length > 40 Then
-                                    ' nLetra += 39 plus the loop's own step of 1 advances 40
-                                    ' characters per line. A 95-character text prints as
-                                    ' characters 1-40, 41-80 and 81-95. Chunks stay 40 characters
-                                    ' even when ColComercio is 32.
+                                If sTextoAdicional.Length > ColComercio Then
+                                    ' nLetra += ColComercio - 1 plus the loop's own step of 1
+                                    ' advances one full line per chunk. On 40 columns a
+                                    ' 95-character text prints as characters 1-40, 41-80 and
+                                    ' 81-95.
                                     For nLetra As Integer = 1 To sTextoAdicional.Length
-                                        .Imprimir(Fto.AjustoTexto(Mid(sTextoAdicional, nLetra, 40), Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, ColComercio), True)
-                                        nLetra += 39
+                                        .Imprimir(Fto.AjustoTexto(Mid(sTextoAdicional, nLetra, ColComercio), Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, ColComercio), True)
+                                        nLetra += ColComercio - 1
                                     Next
                                 Else
                                     .Imprimir(Fto.AjustoTexto(sTextoAdicional, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, ColComercio), True)
@@ -669,7 +671,7 @@ Public Class cTImpresion
 
                         ' Crediting, its void and its refund print only a customer copy, on every
                         ' iteration.
-                        If "E|D|A".Contains(sOperacion) Then
+                        If Split("E|D|A", "|").Contains(sOperacion) Then
 
                             If nModImpresora = 4 Then
                                 .Imprimir(Fto.AjustoTexto("Comercio: " & sCodComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 23), False)
@@ -690,10 +692,10 @@ Public Class cTImpresion
                             .Imprimir(Fto.AjustoTexto("Documento...: " & sNroDocumento, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 19), True)
 
                             If Fto.CNullStr(sTextoAdicional).Trim <> "" Then
-                                If sTextoAdicional.Length > 40 Then
+                                If sTextoAdicional.Length > ColComercio Then
                                     For nLetra As Integer = 1 To sTextoAdicional.Length
-                                        .Imprimir(Fto.AjustoTexto(Mid(sTextoAdicional, nLetra, 40), Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, ColComercio), True)
-                                        nLetra += 39
+                                        .Imprimir(Fto.AjustoTexto(Mid(sTextoAdicional, nLetra, ColComercio), Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, ColComercio), True)
+                                        nLetra += ColComercio - 1
                                     Next
                                 Else
                                     .Imprimir(Fto.AjustoTexto(sTextoAdicional, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, ColComercio), True)

@@ -152,21 +152,22 @@ Public Class cTImpresionTests
     End Sub
 
     <Theory>
-    <InlineData("C", 2)>
-    <InlineData("A", 1)>
-    <InlineData("T", 1)>
+    <InlineData("C", 4)>
+    <InlineData("A", 2)>
+    <InlineData("T", 2)>
     Public Sub CopiasSeReducenALaMitadSalvoEnElCanje(ByVal sOperacion As String, ByVal nCopiasImpresas As Integer)
         Dim Impresion As cTImpresion = Cierre(New String() {""})
         Impresion.Operacion = sOperacion
-        Impresion.Copias = 2
+        Impresion.Copias = 4
 
+        Assert.Equal(nCopiasImpresas, Lineas(Impresion).Count(Function(s) s = sRaya))
         Assert.Equal(nCopiasImpresas, Lineas(Impresion).Count(Function(s) s = sRaya))
     End Sub
 
     <Fact>
     Public Sub CierreOmiteParesSinBloqueYBloquesSinCantidad()
         Dim aLineas As String() = Lineas(Cierre(New String() {"", "", "   12", "0000000000050000" & "0001000000001000", ""}))
-        Dim nLote As Integer = Array.IndexOf(aLineas, "Lote: 3        ")
+        Dim nLote As Integer = Array.IndexOf(aLineas, "Cierre: 01/01/0001       Lote: 3        ")
 
         Assert.Equal(New String() {"", "", "Cant. Dev.  $ ....: 1", "Total Dev.  $ ....:       -10.00", "", "", "", ""},
                      aLineas.Skip(nLote + 1).Take(8).ToArray)
