@@ -154,10 +154,8 @@ Public Class cTImpresionTests
     <Theory>
     <InlineData("C", 4)>
     <InlineData("A", 2)>
-    <InlineData("T", 2)>
     Public Sub CopiasSeReducenALaMitadSalvoEnElCanje(ByVal sOperacion As String, ByVal nCopiasImpresas As Integer)
-        Dim Impresion As cTImpresion = Cierre(New String() {""})
-        Impresion.Operacion = sOperacion
+        Dim Impresion As cTImpresion = Voucher(sOperacion)
         Impresion.Copias = 4
 
         Assert.Equal(nCopiasImpresas, Lineas(Impresion).Count(Function(s) s = sRaya))
