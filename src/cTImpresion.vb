@@ -375,7 +375,7 @@ Public Class cTImpresion
             bResultado = False
             ' Model 4 is the narrow roll. It uses 32 columns instead of 40 for full-width lines,
             ' and 30 instead of 32 for the double-size shop name.
-            If nModImpresora = 4 Then
+            If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                 ColComercio = 32
                 ColDireccion = 30
                 ColCabezera = 16
@@ -395,11 +395,11 @@ Public Class cTImpresion
                 ' Models 1 and 4 both use TA_55_R, and model 3 uses TA_55. Every other value,
                 ' including the default 2, falls through to TA_85.
                 Select Case nModImpresora
-                    Case 1
+                    Case MODELO_IMPRESORA.ESPUnROYO
                         .TipoImpresora = Nad2010Impresion.NadImpresion.TIPO_IMPRESORA.TA_55_R
-                    Case 3
+                    Case MODELO_IMPRESORA.ESPDosROYOS
                         .TipoImpresora = Nad2010Impresion.NadImpresion.TIPO_IMPRESORA.TA_55
-                    Case 4
+                    Case MODELO_IMPRESORA.ESPUnROYOComprimido
                         .TipoImpresora = Nad2010Impresion.NadImpresion.TIPO_IMPRESORA.TA_55_R
                     Case Else
                         .TipoImpresora = Nad2010Impresion.NadImpresion.TIPO_IMPRESORA.TA_85
@@ -433,7 +433,7 @@ Public Class cTImpresion
                         ' Model 10 prints the shop name in the normal large font at full width.
                         ' The other models switch to double size and use the narrower
                         ' ColDireccion.
-                        If nModImpresora = 10 Then
+                        If nModImpresora = MODELO_IMPRESORA.ESTANDAR Then
                             .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercio), True)
                         Else
                             .LetraTipo(Nad2010Impresion.NadImpresion.TIPO_LETRA.GrandeDoble)
@@ -448,7 +448,7 @@ Public Class cTImpresion
                         .Imprimir(Fto.AjustoTexto(Format(dFecha, "dd/MM/yyyy") & "  " & sHora, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercio), True)
                         .SaltoLineas(1)
                         .SaltoLineas(1)
-                        If nModImpresora = 4 Then
+                        If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                             ' Each False/True pair joins two fixed-width fields on one line sized
                             ' to the roll: 23 + 9 = 32 columns on model 4, and 23 + 17 = 40
                             ' otherwise.
@@ -564,7 +564,7 @@ Public Class cTImpresion
 
                         ' Model 4 only feeds 5 lines and does not cut the paper. The other models
                         ' feed 8 lines and then cut.
-                        If nModImpresora = 4 Then
+                        If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                             .SaltoLineas(5)
                         Else
                             .SaltoLineas(8)
@@ -593,7 +593,7 @@ Public Class cTImpresion
                         End Select
 
 
-                        If nModImpresora = 10 Then
+                        If nModImpresora = MODELO_IMPRESORA.ESTANDAR Then
                             .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercio), True)
                         Else
                             .LetraTipo(Nad2010Impresion.NadImpresion.TIPO_LETRA.GrandeDoble)
@@ -608,7 +608,7 @@ Public Class cTImpresion
 
                         If Split("C|F|G", "|").Contains(sOperacion) Then
 
-                            If nModImpresora = 4 Then
+                            If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                                 .Imprimir(Fto.AjustoTexto("Comercio: " & sCodComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 23), False)
                                 .Imprimir(Fto.AjustoTexto(sIDTerminal, Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 9), True)
                                 ' A ticket that converts to 0 prints as "---", and so does a zero
@@ -673,7 +673,7 @@ Public Class cTImpresion
                         ' iteration.
                         If Split("E|D|A", "|").Contains(sOperacion) Then
 
-                            If nModImpresora = 4 Then
+                            If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                                 .Imprimir(Fto.AjustoTexto("Comercio: " & sCodComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 23), False)
                                 .Imprimir(Fto.AjustoTexto(sIDTerminal, Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 9), True)
                                 .Imprimir(Fto.AjustoTexto("Ticket: " & IIf(Fto.CTInt(sTicket) = 0, "---", sTicket), Nad2010.NadFormato.TIPO_ALINTEXTO.Derecha, 1, 18), False)
@@ -708,7 +708,7 @@ Public Class cTImpresion
                         End If
                         .Imprimir(Fto.AjustoTexto("----------------------------------------", Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercio), True)
 
-                        If nModImpresora = 4 Then
+                        If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                             .SaltoLineas(5)
                         Else
                             .SaltoLineas(8)
