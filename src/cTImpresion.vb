@@ -370,7 +370,6 @@ Public Class cTImpresion
         Dim bInicioImpresora As Boolean = False
         Dim ColComercio As Integer
         Dim ColDireccion As Integer
-        Dim ColCabezera As Integer
         Try
             bResultado = False
             ' Model 4 is the narrow roll. It uses 32 columns instead of 40 for full-width lines,
@@ -378,11 +377,9 @@ Public Class cTImpresion
             If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                 ColComercio = 32
                 ColDireccion = 30
-                ColCabezera = 16
             Else
                 ColComercio = 40
                 ColDireccion = 32
-                ColCabezera = 24
             End If
 
             Imp = New Nad2010Impresion.NadImpresion
