@@ -369,17 +369,17 @@ Public Class cTImpresion
         Dim bResultado As Boolean
         Dim bInicioImpresora As Boolean = False
         Dim ColComercio As Integer
-        Dim ColDireccion As Integer
+        Dim ColComercioDoble As Integer
         Try
             bResultado = False
             ' Model 4 is the narrow roll. It uses 32 columns instead of 40 for full-width lines,
             ' and 30 instead of 32 for the double-size shop name.
             If nModImpresora = MODELO_IMPRESORA.ESPUnROYOComprimido Then
                 ColComercio = 32
-                ColDireccion = 30
+                ColComercioDoble = 30
             Else
                 ColComercio = 40
-                ColDireccion = 32
+                ColComercioDoble = 32
             End If
 
             Imp = New Nad2010Impresion.NadImpresion
@@ -429,12 +429,12 @@ Public Class cTImpresion
 
                         ' Model 10 prints the shop name in the normal large font at full width.
                         ' The other models switch to double size and use the narrower
-                        ' ColDireccion.
+                        ' ColComercioDoble.
                         If nModImpresora = MODELO_IMPRESORA.ESTANDAR Then
                             .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercio), True)
                         Else
                             .LetraTipo(Nad2010Impresion.NadImpresion.TIPO_LETRA.GrandeDoble)
-                            .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColDireccion), True)
+                            .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercioDoble), True)
                         End If
 
                         .LetraTipo(Nad2010Impresion.NadImpresion.TIPO_LETRA.Grande)
@@ -467,18 +467,18 @@ Public Class cTImpresion
                         ' are 1-2 and 3-4, so aTotalCierre must reach index 4. If aTarjetaCierre
                         ' is Nothing, UBound throws, and the error surfaces through the Catch.
                         For nContador As Integer = 1 To UBound(aTarjetaCierre, 1) Step 2
-                            Dim bBorde As Boolean = False
+                            Dim bHayTotales As Boolean = False
                             For i As Integer = 0 To 1
                                 ' A pair is printed only if at least one of its two strings still
                                 ' has a full 16-character block after trimming. Otherwise nothing
                                 ' is printed for that pair.
                                 If Len(Trim(aTotalCierre(nContador + i))) >= 16 Then
-                                    bBorde = True
+                                    bHayTotales = True
                                     Exit For
                                 End If
                             Next
 
-                            If bBorde Then
+                            If bHayTotales Then
                                 Dim nCantidad As Integer
                                 Dim nTotal As Decimal
                                 Dim sTexto As String
@@ -594,7 +594,7 @@ Public Class cTImpresion
                             .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercio), True)
                         Else
                             .LetraTipo(Nad2010Impresion.NadImpresion.TIPO_LETRA.GrandeDoble)
-                            .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColDireccion), True)
+                            .Imprimir(Fto.AjustoTexto(sComercio, Nad2010.NadFormato.TIPO_ALINTEXTO.Centro, 1, ColComercioDoble), True)
                         End If
 
                         .LetraTipo(Nad2010Impresion.NadImpresion.TIPO_LETRA.Grande)
