@@ -481,7 +481,7 @@ Public Class cTImpresion
                             If bHayTotales Then
                                 Dim nCantidad As Integer
                                 Dim nTotal As Decimal
-                                Dim sTexto As String
+                                Dim sMoneda As String
                                 Dim sTextoTotal As String
 
                                 .SaltoLineas(1)
@@ -490,10 +490,10 @@ Public Class cTImpresion
 
                                     If i = 0 Then
                                         sTextoTotal = aTotalCierre(nContador + i)
-                                        sTexto = " $ "
+                                        sMoneda = " $ "
                                     ElseIf i = 1 Then
                                         sTextoTotal = aTotalCierre(nContador + i)
-                                        sTexto = "U$S"
+                                        sMoneda = "U$S"
                                     End If
 
                                     ' Each currency that has data starts after a blank line.
@@ -513,8 +513,8 @@ Public Class cTImpresion
                                         ' A block with a zero count prints no lines, even if its
                                         ' amount is not zero.
                                         If nCantidad > 0 Then
-                                            .Imprimir("Cant. Canjes " & sTexto & "..: " & nCantidad, True)
-                                            .Imprimir("Total Canjes " & sTexto & "..: " & Fto.AjustoTexto(Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
+                                            .Imprimir("Cant. Canjes " & sMoneda & "..: " & nCantidad, True)
+                                            .Imprimir("Total Canjes " & sMoneda & "..: " & Fto.AjustoTexto(Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
                                         End If
                                     End If
 
@@ -525,10 +525,10 @@ Public Class cTImpresion
                                         nTotal = Fto.CTDec(Val(Mid(sTextoTotal, 21, 12)) / 100)
 
                                         If nCantidad > 0 Then
-                                            .Imprimir("Cant. Dev. " & sTexto & "....: " & nCantidad, True)
+                                            .Imprimir("Cant. Dev. " & sMoneda & "....: " & nCantidad, True)
                                             ' Refund and void totals are stored unsigned, and the
                                             ' minus sign is added here when printing.
-                                            .Imprimir("Total Dev. " & sTexto & "....: " & Fto.AjustoTexto("-" & Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
+                                            .Imprimir("Total Dev. " & sMoneda & "....: " & Fto.AjustoTexto("-" & Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
                                         End If
                                     End If
 
@@ -536,8 +536,8 @@ Public Class cTImpresion
                                         nCantidad = Val(Mid(sTextoTotal, 33, 4))
                                         nTotal = Fto.CTDec(Val(Mid(sTextoTotal, 37, 12)) / 100)
                                         If nCantidad > 0 Then
-                                            .Imprimir("Cant. Anul. " & sTexto & "...: " & nCantidad, True)
-                                            .Imprimir("Total Anul. " & sTexto & "...: " & Fto.AjustoTexto("-" & Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
+                                            .Imprimir("Cant. Anul. " & sMoneda & "...: " & nCantidad, True)
+                                            .Imprimir("Total Anul. " & sMoneda & "...: " & Fto.AjustoTexto("-" & Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
                                         End If
                                     End If
 
@@ -546,8 +546,8 @@ Public Class cTImpresion
                                         nTotal = Fto.CTDec(Val(Mid(sTextoTotal, 53, 12)) / 100)
                                         If nCantidad > 0 Then
                                             .SaltoLineas(1)
-                                            .Imprimir("Cant. Tra......" & sTexto & ": " & nCantidad, True)
-                                            .Imprimir("Total Tra......" & sTexto & ": " & Fto.AjustoTexto(Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
+                                            .Imprimir("Cant. Tra......" & sMoneda & ": " & nCantidad, True)
+                                            .Imprimir("Total Tra......" & sMoneda & ": " & Fto.AjustoTexto(Format(nTotal, Fto.FtoNumero(2, True)), Nad2010.NadFormato.TIPO_ALINTEXTO.Izquierda, 1, 12), True)
                                         End If
                                     End If
 
