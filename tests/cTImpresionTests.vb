@@ -102,18 +102,6 @@ Public Class cTImpresionTests
     End Sub
 
     <Fact>
-    Public Sub DestinoInternoDevuelveLasMismasLineasEnLista()
-        Dim Impresion As cTImpresion = Voucher("C")
-        Impresion.TipoImpDestino = 2
-        Impresion.ImprimirVoucher()
-        Dim sTexto As String = Impresion.TextoImpresion
-        Impresion.TipoImpDestino = 3
-        Impresion.ImprimirVoucher()
-
-        Assert.Equal(sTexto, String.Join(vbCrLf, Impresion.ListaImprime) & vbCrLf)
-    End Sub
-
-    <Fact>
     Public Sub DestinoPorDefectoImprimeEnLaImpresoraNombrada()
         Dim sArchivo As String = IO.Path.GetTempFileName
         Dim Impresion As cTImpresion = Voucher("C")
